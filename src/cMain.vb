@@ -55,7 +55,7 @@ Public Class cMain
 
     <CommandMethod("TORTERIO_DWG2SQLTest")>
     Public Shared Sub TORTERIOSaveDB()
-        saveDWG2SQL("Server=203.0.113.16\sql2019;Database=ZALSAVEX_RAUMPLANUNG;UID=%USER%;PWD=%PWD%;", "sa", "<password>", "*", "")
+        saveDWG2SQL(My.Settings.as_SQLConnstr, "sa", "<password>", "*", "")
     End Sub
 
     ''' <summary>
@@ -228,7 +228,7 @@ Public Class cMain
             Del = True
             Dim fname As String = System.IO.Path.GetFileNameWithoutExtension(acaddoc.Name)
 
-            Dim SpatialDB As New TORTERIO_SpatialClasses.ISHSQLDB(DBType, DB_Name, DB_Pwd)
+            Dim SpatialDB As New TORTERIO_SpatialClasses.TORTERIOOraDB("Data Source=" & DBType & ";User Id=%USER%;Password=%PWD%", DB_Name, DB_Pwd)
             SpatialDB.RunNonQuery("Truncate Table darstellung")
             SpatialDB.close()
 
@@ -1314,8 +1314,7 @@ Public Class cMain
 
     ''' <summary>
     ''' Keeps the attribute names for which the table has a column named prefix + name, for example
-    ''' ["A"] when only prefix + "A" exists. If no name matches, the result is one empty string, not
-    ''' Nothing.
+    ''' ["A"] when only prefix + "A" exists. If no name matches, the result is Nothing.
     ''' </summary>
     Private Shared Function GetAtts2Save(db As TORTERIO_SpatialClasses.TORTERIOSpatialDB, atts As Specialized.NameValueCollection) As String()
         Dim ret As String = ""
@@ -1326,7 +1325,7 @@ Public Class cMain
             Next
             ret = ret.Trim
             If ret.EndsWith(";") Then ret = ret.Substring(0, ret.Length - 1)
-            Return ret.Split(";")
+            Return If(ret = "", Nothing, ret.Split(";"))
         Else
             Return Nothing
         End If
@@ -1382,8 +1381,9 @@ Public Class cMain
     End Function
 
     Public Shared Function testConndata(TNSName As String, UserName As String, Password As String) As Boolean
-
-        Return True
+        Dim testDB As New TORTERIO_SpatialClasses.TORTERIOOraDB("Data Source=" & TNSName & ";User Id=%USER%;Password=%PWD%", UserName, Password)
+        testConndata = testDB.Connected
+        testDB.close()
     End Function
 
     'Speichert die Geoms nach Oracle
@@ -1411,7 +1411,7 @@ Public Class cMain
                 ' Oracle placeholders use ":" and SQL Server placeholders use "@". The parameter
                 ' names added below carry no prefix.
                 If SpatialDB.GetDBType = TORTERIO_SpatialClasses.TORTERIOSpatialDB.eDBType.Oracle Then
-                    Syntaxvalues = "VALUES(:PARAM_ID, :PARAM_GEOM, :PARAM_ACADTYPE, :PARAM_COLOR_R, :PARAM_COLOR_G, :PARAM_COLOR_B, :PARAM_DATEEND, :PARAM_DATEFROM, :PARAM_VALUE, :PARAM_LINETYPE, :PARAM_LINEWEIGHT, :PARAM_POLYWIDTH, :PARAM_HATCHTYPE, :PARAM_HATCHSCALE, :PARAM_TEXTHEIGHT, :PARAM_ROTATION, :PARAM_TEXTWIDTH, :PARAM_ALIGNMENT, :PARAM_INTID, :PARAM_DRAWORDER, :PARAM_LAYERNAME, :PARAM_KOMMENTAR, :PARAM_Blockname, :PARAM_DwgName"
+                    Syntaxvalues = "VALUES(:PARAM_GEOM, :PARAM_ACADTYPE, :PARAM_COLOR_R, :PARAM_COLOR_G, :PARAM_COLOR_B, :PARAM_DATEEND, :PARAM_DATEFROM, :PARAM_VALUE, :PARAM_LINETYPE, :PARAM_LINEWEIGHT, :PARAM_POLYWIDTH, :PARAM_HATCHTYPE, :PARAM_HATCHSCALE, :PARAM_TEXTHEIGHT, :PARAM_ROTATION, :PARAM_TEXTWIDTH, :PARAM_ALIGNMENT, :PARAM_INTID, :PARAM_DRAWORDER, :PARAM_LAYERNAME, :PARAM_KOMMENTAR, :PARAM_Blockname, :PARAM_DwgName"
                 End If
                 If SpatialDB.GetDBType = TORTERIO_SpatialClasses.TORTERIOSpatialDB.eDBType.SQLServer Then
                     Syntaxvalues = "VALUES(@PARAM_GEOM, @PARAM_ACADTYPE, @PARAM_COLOR_R, @PARAM_COLOR_G, @PARAM_COLOR_B, @PARAM_DATEEND, @PARAM_DATEFROM, @PARAM_VALUE, @PARAM_LINETYPE, @PARAM_LINEWEIGHT, @PARAM_POLYWIDTH, @PARAM_HATCHTYPE, @PARAM_HATCHSCALE, @PARAM_TEXTHEIGHT, @PARAM_ROTATION, @PARAM_TEXTWIDTH, @PARAM_ALIGNMENT, @PARAM_INTID, @PARAM_DRAWORDER, @PARAM_LAYERNAME, @PARAM_KOMMENTAR, @PARAM_Blockname, @PARAM_DwgName"
