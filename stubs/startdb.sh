@@ -7,6 +7,7 @@ set -e
 cd "$(dirname "$0")/.."
 command -v pg_ctlcluster >/dev/null || { apt-get update && apt-get install -y postgresql; }
 v=$(ls /usr/lib/postgresql | sort -n | tail -1)
+[ -d "/etc/postgresql/$v/main" ] || pg_createcluster "$v" main
 pg_ctlcluster "$v" main status >/dev/null || pg_ctlcluster "$v" main start
 sql() { runuser -u postgres -- psql -X -q -A -t -v ON_ERROR_STOP=1 "$@"; }
 mk() {

@@ -58,11 +58,6 @@ Namespace EditorInput
         Friend Sub New(ids As ObjectId())
             Me.Ids = ids
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Ids.Length
-            End Get
-        End Property
         Public Function GetObjectIds() As ObjectId()
             Return CType(Ids.Clone, ObjectId())
         End Function

@@ -35,17 +35,6 @@ Namespace DatabaseServices
                 Return Obj IsNot Nothing AndAlso Not Obj.IsErased
             End Get
         End Property
-        Public ReadOnly Property Handle As Handle
-            Get
-                Return Obj.Handle
-            End Get
-        End Property
-        Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
-            Return a.Obj Is b.Obj
-        End Operator
-        Public Shared Operator <>(a As ObjectId, b As ObjectId) As Boolean
-            Return a.Obj IsNot b.Obj
-        End Operator
     End Structure
 
     Public Class ObjectIdCollection
@@ -57,7 +46,6 @@ Namespace DatabaseServices
     End Class
 
     Public MustInherit Class DBObject
-        Implements IDisposable
         Friend Db As Database
         Friend Owner As DBObject
         Friend HandleValue As Long
@@ -93,9 +81,6 @@ Namespace DatabaseServices
 
         ''' <summary>Containers drop the entry of an object that an aborted transaction removes.</summary>
         Friend Overridable Sub RemoveEntry(obj As DBObject)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -266,7 +251,6 @@ Namespace DatabaseServices
         Implements IEnumerable
         Public Const ModelSpace As String = "*Model_Space"
         Private ReadOnly Entities As New List(Of ObjectId)
-        Public Property Origin As Point3d
         ''' <summary>The stand-in has no external references.</summary>
         Public ReadOnly Property IsFromExternalReference As Boolean = False
 
@@ -307,10 +291,7 @@ Namespace DatabaseServices
         LayerName = 8
         Visibility = 60
         LayoutName = 410
-        ExtendedDataAsciiString = 1000
         ExtendedDataRegAppName = 1001
-        ExtendedDataReal = 1040
-        ExtendedDataInteger16 = 1070
     End Enum
 
     Public Structure TypedValue
@@ -342,10 +323,8 @@ Namespace DatabaseServices
         ByLineWeightDefault = -3
         ByBlock = -2
         ByLayer = -1
-        LineWeight000 = 0
         LineWeight025 = 25
         LineWeight050 = 50
-        LineWeight100 = 100
     End Enum
 
     Namespace Filters

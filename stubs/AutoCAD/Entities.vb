@@ -136,12 +136,12 @@ Namespace DatabaseServices
         End Function
         Public Function GetPointAtDist(dist As Double) As Point3d
             Dim sl As List(Of Seg) = Segs()
-            For Each s As Seg In sl
-                If dist <= s.Length OrElse s.Equals(sl(sl.Count - 1)) Then
-                    Dim p As Point2d = s.PointAt(If(s.Length = 0, 0, Math.Min(dist / s.Length, 1)))
+            For i As Integer = 0 To sl.Count - 1
+                If dist <= sl(i).Length OrElse i = sl.Count - 1 Then
+                    Dim p As Point2d = sl(i).PointAt(If(sl(i).Length = 0, 0, Math.Min(dist / sl(i).Length, 1)))
                     Return New Point3d(p.X, p.Y, 0)
                 End If
-                dist -= s.Length
+                dist -= sl(i).Length
             Next
             Throw New Exception("eInvalidInput")
         End Function
@@ -301,14 +301,12 @@ Namespace DatabaseServices
         HatchObject = 0
     End Enum
     Public Enum HatchPatternType
-        UserDefined = 0
         PreDefined = 1
     End Enum
     <Flags>
     Public Enum HatchLoopTypes
         [Default] = 0
         External = 1
-        Polyline = 2
         Outermost = 16
     End Enum
 
@@ -327,7 +325,6 @@ Namespace DatabaseServices
     ''' <summary>The stand-in keeps every loop as a closed polyline.</summary>
     Public Class HatchLoop
         Public ReadOnly Property LoopType As HatchLoopTypes
-        Public ReadOnly Property IsPolyline As Boolean = True
         Public ReadOnly Property Polyline As BulgeVertexCollection
         Friend Sub New(loopType As HatchLoopTypes, vertices As BulgeVertexCollection)
             Me.LoopType = loopType : Polyline = vertices
@@ -345,11 +342,10 @@ Namespace DatabaseServices
         Public Property HatchObjectType As HatchObjectType
         Public Property PatternScale As Double = 1
         Public Property PatternAngle As Double
-        Public ReadOnly Property PatternType As HatchPatternType
         Public ReadOnly Property PatternName As String = ""
 
         Public Sub SetHatchPattern(patternType As HatchPatternType, patternName As String)
-            _PatternType = patternType : _PatternName = patternName
+            _PatternName = patternName
         End Sub
 
         ''' <summary>One loop from the curves (in the drawing) given by their ids, chained in order.</summary>
@@ -399,8 +395,6 @@ Namespace DatabaseServices
 
     Public Enum TextHorizontalMode
         TextLeft = 0
-        TextCenter = 1
-        TextRight = 2
         TextFit = 5
     End Enum
 
@@ -484,13 +478,11 @@ Namespace DatabaseServices
                 Return CType(BlockTableRecord.Obj, BlockTableRecord).Name
             End Get
         End Property
-        ''' <summary>Block origin to Position, scaled by X and Y, turned by Rotation.</summary>
+        ''' <summary>Scaled by X and Y, turned by Rotation, moved to Position (block origins are 0,0).</summary>
         Public ReadOnly Property BlockTransform As Matrix3d
             Get
-                Dim o As Point3d = CType(BlockTableRecord.Obj, BlockTableRecord).Origin
                 Dim cs As Double = Math.Cos(Rotation), sn As Double = Math.Sin(Rotation)
-                Dim lin As New Matrix3d(ScaleFactors.X * cs, -ScaleFactors.Y * sn, ScaleFactors.X * sn, ScaleFactors.Y * cs, 0, 0)
-                Return Matrix3d.Displacement(New Vector3d(Position.X, Position.Y, 0)) * lin * Matrix3d.Displacement(New Vector3d(-o.X, -o.Y, 0))
+                Return Matrix3d.Displacement(New Vector3d(Position.X, Position.Y, 0)) * New Matrix3d(ScaleFactors.X * cs, -ScaleFactors.Y * sn, ScaleFactors.X * sn, ScaleFactors.Y * cs, 0, 0)
             End Get
         End Property
 
