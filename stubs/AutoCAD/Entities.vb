@@ -385,9 +385,11 @@ Namespace DatabaseServices
         End Sub
         Public Overrides Function Clone() As Object
             Dim copy As Hatch = CType(MyBase.Clone(), Hatch)
-            copy.Loops = Loops.Select(Function(l) New HatchLoop(l.LoopType, New BulgeVertexCollection From {})).ToList
-            For i As Integer = 0 To Loops.Count - 1
-                copy.Loops(i).Polyline.AddRange(Loops(i).Polyline.Select(Function(v) New BulgeVertex(v.Vertex, v.Bulge)))
+            copy.Loops = New List(Of HatchLoop)
+            For Each l As HatchLoop In Loops
+                Dim verts As New BulgeVertexCollection
+                verts.AddRange(l.Polyline.Select(Function(v) New BulgeVertex(v.Vertex, v.Bulge)))
+                copy.Loops.Add(New HatchLoop(l.LoopType, verts))
             Next
             Return copy
         End Function
