@@ -62,8 +62,8 @@ Public Module Host
                 btr.AppendEntity(ent)
                 tr.AddNewlyCreatedDBObject(ent, True)
             Next
+            Append = btr.ObjectId
             tr.Commit()
-            Return btr.ObjectId
         End Using
     End Function
 

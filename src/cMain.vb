@@ -17,8 +17,8 @@ Public Class cMain
     Implements IExtensionApplication
 
     ''' <summary>
-    ''' Shared connection reused by every batch and call. It is created lazily in SaveElements2DB or
-    ''' SaveElements2Oracle2.
+    ''' Shared connection reused by every batch and by calls with the same connection string. It is
+    ''' created lazily in SaveElements2DB or SaveElements2Oracle2.
     ''' </summary>
     Private Shared SpatialDB As TORTERIO_SpatialClasses.TORTERIOSpatialDB
     Public Shared doDEBUG As Boolean = False
@@ -88,10 +88,9 @@ Public Class cMain
             ents = SelectionSet_to_DBObjectCollection(selSet, tr, OpenMode.ForWrite)
             entlist = New List(Of TORTERIODarstElement)
             collcnt = 0
-            ' This transaction only gathers the selection. Each batch opens its own transaction
-            ' and looks the entities up again by ObjectId.
-            tr.Dispose()
-            tr = Nothing
+            ' This transaction keeps the selected entities open while the loop below reads them and
+            ' is ended in Finally. Each batch opens its own transaction and looks the entities up
+            ' again by ObjectId.
 
             Dim fname As String = System.IO.Path.GetFileNameWithoutExtension(acaddoc.Name)
 
@@ -211,6 +210,7 @@ Public Class cMain
         Dim entlist As List(Of TORTERIODarstElement)
         Dim Del As Boolean
         Dim CollCnt As Integer
+        Dim prgFrm As F_Progress = Nothing
 
         Try
 
@@ -223,7 +223,6 @@ Public Class cMain
             ents = SelectionSet_to_DBObjectCollection(selSet, tr, OpenMode.ForWrite)
             entlist = New List(Of TORTERIODarstElement)
             CollCnt = 0
-            tr.Dispose()
 
             Del = True
             Dim fname As String = System.IO.Path.GetFileNameWithoutExtension(acaddoc.Name)
@@ -232,7 +231,7 @@ Public Class cMain
             SpatialDB.RunNonQuery("Truncate Table darstellung")
             SpatialDB.close()
 
-            Dim prgFrm As New F_Progress
+            prgFrm = New F_Progress
             prgFrm.Show()
             Dim ProgCntEnts As Integer = 0
 
@@ -259,11 +258,14 @@ Public Class cMain
             Next
 
             If entlist.Count > 0 Then SaveElements2DB(entlist, "Data Source=" & DBType & ";User Id=%USER%;Password=%PWD%", DB_Name, DB_Pwd, Del, String.Empty, fname, False, "")
+            prgFrm.Close()
+            tr.Dispose()
             ' The totals are accumulated by SaveElements2Oracle2 and OOCSaveGeomList.
             MsgBox("Elemente: " & TOT_ElementCnt & vbCrLf & "Darstellungselemente: " & TOT_GraphelCnt & "Punkte: " & TOT_PntCnt)
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            If prgFrm IsNot Nothing Then prgFrm.Close()
             If tr IsNot Nothing Then tr.Dispose()
             If adlock IsNot Nothing Then adlock.Dispose()
         End Try
@@ -573,7 +575,7 @@ Public Class cMain
     Private Shared Function checkords(ords As List(Of Decimal)) As Boolean
         Dim xp As Double = Double.MinValue
         Dim yp As Double = Double.MinValue
-        For i As Integer = 1 To ords.Count Step 2
+        For i As Integer = 0 To ords.Count - 2 Step 2
             Dim xc As Double = CDbl(ords(i).ToString().Replace(",", "."))
             Dim yc As Double = CDbl(ords(i + 1).ToString().Replace(",", "."))
 
@@ -582,6 +584,7 @@ Public Class cMain
             xp = xc
             yp = yc
         Next
+        Return True
     End Function
 
 
@@ -671,7 +674,8 @@ Public Class cMain
     Private Shared Function getDarstEntsFromList(ta As Transaction, doc As Document, entList As List(Of TORTERIODarstElement), Atts2Save() As String, PolyWidth2Hatch As Boolean, Hatches2Explode As String) As List(Of TORTERIOAcadElementExp)
         ' Turns the queued elements into exportable pieces. Only visible entities on thawed,
         ' switched-on, plottable layers are used, blocks and wide polylines are broken into parts,
-        ' and any exception makes the whole chunk return Nothing.
+        ' and any exception is reported on the command line and makes the whole chunk return
+        ' Nothing.
         Dim ret As List(Of TORTERIOAcadElementExp)
         Try
 
@@ -704,7 +708,7 @@ Public Class cMain
                     If tLayer.IsFrozen = False AndAlso tLayer.IsPlottable AndAlso tLayer.IsOff = False AndAlso tAcadEnt.Visible = True Then
                         If TypeOf (tAcadEnt) Is BlockReference Then
                             'Daten aus einem Block auslesen
-                            If Not tAcadEnt.ExtensionDictionary.IsNull AndAlso tAcadEnt.ExtensionDictionary.IsValid Then
+                            If Not tAcadEnt.ExtensionDictionary.IsNull AndAlso tAcadEnt.ExtensionDictionary.IsValid AndAlso CType(ta.GetObject(tAcadEnt.ExtensionDictionary, OpenMode.ForRead), DBDictionary).Contains("ACAD_FILTER") Then
                                 ' A block with ACAD_FILTER in its extension dictionary is a
                                 ' clipped area. Its first XData value is taken as a registered
                                 ' application name, and the entities tagged with it supply the
@@ -952,6 +956,7 @@ Public Class cMain
             Return ret
 
         Catch ex As Exception
+            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler beim Umwandeln der Elemente, diese Gruppe wird nicht gespeichert.", "cMain-->getDarstEntsFromList", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Excep, False, Nothing)
             ret = Nothing
         End Try
 
@@ -1023,7 +1028,7 @@ Public Class cMain
             If tlyr.IsFrozen = False AndAlso Not tlyr.IsOff AndAlso tlyr.IsPlottable = True Then
                 If TypeOf (ent) Is BlockReference Then
 
-                    If Not ent.ExtensionDictionary.IsNull AndAlso ent.ExtensionDictionary.IsValid Then
+                    If Not ent.ExtensionDictionary.IsNull AndAlso ent.ExtensionDictionary.IsValid AndAlso CType(ta.GetObject(ent.ExtensionDictionary, OpenMode.ForRead), DBDictionary).Contains("ACAD_FILTER") Then
                         Dim spfilterDict As DBDictionary = ta.GetObject(ent.ExtensionDictionary, OpenMode.ForRead)
                         If spfilterDict.Contains("ACAD_FILTER") Then
                             'Spatial Filter gefunden, soll auch so gespeichert werden
@@ -1085,24 +1090,28 @@ Public Class cMain
 
                 ElseIf TypeOf (ent) Is Polyline AndAlso CType(ent, Polyline).HasWidth Then
                     Dim bhatch As Hatch = Poly2Hatch(doc, ta, CType(ent, Polyline))
-                    Dim currdoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
-                    Dim btrec2 As BlockTableRecord = getModelSpace(ta, currdoc.Database, OpenMode.ForWrite)
-                    btrec2.AppendEntity(bhatch)
-                    ta.AddNewlyCreatedDBObject(bhatch, True)
-                    Dim colents As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, bhatch, IntID, layer, saveatts)
-                    Dim hatchare As Double = mmath.CalcArea(colents(0).pnts)
-                    If hatchare > biggestare Then
-                        biggestare = hatchare
-                        biggestcoll = colents(0)
-                    End If
-                    For Each bounds As TORTERIOAcadElementExp In colents
-                        If bounds.pnts.Count > 3 Then
-                            bounds.Color = ent.Color
-                            bounds.ParentBlock = blk
-                            bounds.acadType = "POLYWIDTH_EXP_BLK"
-                            ret.Add(bounds)
+                    If bhatch IsNot Nothing Then
+                        Dim currdoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
+                        Dim btrec2 As BlockTableRecord = getModelSpace(ta, currdoc.Database, OpenMode.ForWrite)
+                        btrec2.AppendEntity(bhatch)
+                        ta.AddNewlyCreatedDBObject(bhatch, True)
+                        Dim colents As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, bhatch, IntID, layer, saveatts)
+                        If colents IsNot Nothing AndAlso colents.Count > 0 Then
+                            Dim hatchare As Double = mmath.CalcArea(colents(0).pnts)
+                            If hatchare > biggestare Then
+                                biggestare = hatchare
+                                biggestcoll = colents(0)
+                            End If
+                            For Each bounds As TORTERIOAcadElementExp In colents
+                                If bounds.pnts.Count > 3 Then
+                                    bounds.Color = ent.Color
+                                    bounds.ParentBlock = blk
+                                    bounds.acadType = "POLYWIDTH_EXP_BLK"
+                                    ret.Add(bounds)
+                                End If
+                            Next
                         End If
-                    Next
+                    End If
                     Dim tpnts As Point3dCollection = TORTERIOAcadElementExp.GetPntsFromEnt(ta, ent, False, False)
                     If tpnts IsNot Nothing AndAlso tpnts.Count > 0 Then
                         Dim ishex As New TORTERIOAcadElementExp(ent, tpnts, Nothing, IntID, ent.Layer, saveatts, Nothing)
@@ -1113,23 +1122,27 @@ Public Class cMain
                     End If
                 ElseIf TypeOf (ent) Is Polyline2d AndAlso CType(ent, Polyline2d).ConstantWidth > 0 Then
                     Dim bhatch As Hatch = Poly2Hatch(doc, ta, CType(ent, Polyline2d))
-                    Dim currdoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
-                    Dim btrec2 As BlockTableRecord = getModelSpace(ta, currdoc.Database, OpenMode.ForWrite)
-                    btrec2.AppendEntity(bhatch)
-                    ta.AddNewlyCreatedDBObject(bhatch, True)
-                    Dim colents As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, bhatch, IntID, layer, saveatts)
-                    Dim hatchare As Double = mmath.CalcArea(colents(0).pnts)
-                    If hatchare > biggestare Then
-                        biggestare = hatchare
-                        biggestcoll = colents(0)
-                    End If
-                    For Each bounds As TORTERIOAcadElementExp In colents
-                        If bounds.pnts.Count > 3 Then
-                            bounds.acadType = "POLYWIDTH_EXP_BLK"
-                            bounds.ParentBlock = blk
-                            ret.Add(bounds)
+                    If bhatch IsNot Nothing Then
+                        Dim currdoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
+                        Dim btrec2 As BlockTableRecord = getModelSpace(ta, currdoc.Database, OpenMode.ForWrite)
+                        btrec2.AppendEntity(bhatch)
+                        ta.AddNewlyCreatedDBObject(bhatch, True)
+                        Dim colents As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, bhatch, IntID, layer, saveatts)
+                        If colents IsNot Nothing AndAlso colents.Count > 0 Then
+                            Dim hatchare As Double = mmath.CalcArea(colents(0).pnts)
+                            If hatchare > biggestare Then
+                                biggestare = hatchare
+                                biggestcoll = colents(0)
+                            End If
+                            For Each bounds As TORTERIOAcadElementExp In colents
+                                If bounds.pnts.Count > 3 Then
+                                    bounds.acadType = "POLYWIDTH_EXP_BLK"
+                                    bounds.ParentBlock = blk
+                                    ret.Add(bounds)
+                                End If
+                            Next
                         End If
-                    Next
+                    End If
                     Dim tpnts As Point3dCollection = TORTERIOAcadElementExp.GetPntsFromEnt(ta, ent, False, False)
                     If tpnts IsNot Nothing AndAlso tpnts.Count > 0 Then
                         Dim ishex As New TORTERIOAcadElementExp(ent, tpnts, Nothing, IntID, ent.Layer, saveatts, Nothing)
@@ -1197,9 +1210,11 @@ Public Class cMain
             If elements IsNot Nothing AndAlso elements.Count > 0 Then
                 If saveDate = String.Empty Then saveDate = Now.ToString("yyyyMMddHHmmss")
                 ' SpatialDB is a shared field that is reused across calls and batches. A new
-                ' connection is created only when none exists or its connection string is blank,
-                ' and its type follows the connection string (Oracle or SQL Server).
-                If SpatialDB Is Nothing OrElse String.IsNullOrWhiteSpace(SpatialDB.Connectionstring) Then
+                ' connection is created when none exists, its connection string is blank or another
+                ' one is asked for (the old one is closed), and its type follows the connection
+                ' string (Oracle or SQL Server).
+                If SpatialDB Is Nothing OrElse String.IsNullOrWhiteSpace(SpatialDB.Connectionstring) OrElse SpatialDB.Connectionstring <> Connstring Then
+                    If SpatialDB IsNot Nothing Then SpatialDB.close()
 
                     If TORTERIOSpatialDB.DBTypeFromConnstr(Connstring) = TORTERIO_SpatialClasses.TORTERIOSpatialDB.eDBType.Oracle Then
                         SpatialDB = New TORTERIO_SpatialClasses.TORTERIOOraDB(Connstring, UserName, Password)

@@ -41,11 +41,14 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_do_EmptiesTableAndSavesToOracle()
+    Public Sub Job3_do_EmptiesTableAndSavesToOracle_AfterASaveToSQLServer()
         Query(True, "insert into darstellung (acadtype) values ('alt')")
         Dim db As Database = NewDrawing("Job3.dwg")
         Append(db, ms, New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 1))
-        Dim shown As List(Of String) = Run(Sub() RunCommand("do"))
+        Dim shown As List(Of String) = Run(Sub()
+                                               RunCommand("TORTERIO_DWG2SQLTest")
+                                               RunCommand("do")
+                                           End Sub)
 
         Dim rows As List(Of DataRow) = Query(True, "select acadtype, geom, dwgname from darstellung order by acadtype")
         Assert.Equal({"Circle", "Line"}, rows.Select(Function(r) r("acadtype")))

@@ -51,19 +51,25 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub WidePolylinesBecomeBandAndCentreline_NestedBlockPiecesCarryTheirBlock()
+    Public Sub WidePolylinesBecomeBandAndCentreline_NestedBlocksWithExtensionDictionariesAreExpanded()
         Dim db As Database = NewDrawing("Regeln.dwg")
         Dim inner As ObjectId = Append(db, "Innen", New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 1))
-        Dim outer As ObjectId = Append(db, "Aussen", New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0)), New BlockReference(New Point3d(2, 0, 0), inner))
-        Append(db, ms, Poly(False, 2, 0, 0, 10, 0), New BlockReference(New Point3d(100, 0, 0), outer))
+        Dim innerRef As New BlockReference(New Point3d(2, 0, 0), inner)
+        Dim outer As ObjectId = Append(db, "Aussen", New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0)), innerRef, Poly(False, 1, 5, 5, 5, 5))
+        Dim outerRef As New BlockReference(New Point3d(100, 0, 0), outer)
+        Append(db, ms, Poly(False, 2, 0, 0, 10, 0), outerRef)
+        ' Extension dictionaries without a spatial filter, and a wide polyline of no length whose
+        ' band can't be built: the blocks are expanded as usual.
+        innerRef.CreateExtensionDictionary()
+        outerRef.CreateExtensionDictionary()
         Dim id As String = Save(db, False)
 
         Dim rows As List(Of DataRow) = Query(False, "select acadtype, polywidth, blockname, geom from darstellung where intid='" & id & "' order by acadtype")
-        Assert.Equal({"Circle", "Line", "POLYWIDTH", "POLYWIDTH_EXP"}, rows.Select(Function(r) r("acadtype")))
+        Assert.Equal({"Circle", "Line", "POLYWIDTH", "POLYWIDTH_BLK", "POLYWIDTH_EXP"}, rows.Select(Function(r) r("acadtype")))
         Assert.Equal({"Innen", "Aussen"}, {rows(0)("blockname"), rows(1)("blockname")})
         Assert.Equal("LINESTRING (100 0, 101 0)", rows(1)("geom"))
         Assert.Equal({2D, "LINESTRING (0 0, 10 0)"}, {rows(2)("polywidth"), rows(2)("geom")})
-        Assert.Equal("POLYGON ((0 1, 10 1, 10 -1, 0 -1, 0 1))", rows(3)("geom"))
+        Assert.Equal("POLYGON ((0 1, 10 1, 10 -1, 0 -1, 0 1))", rows(4)("geom"))
     End Sub
 
     <Fact>
@@ -84,6 +90,22 @@ Public Class RuleTests
         Dim rows As List(Of DataRow) = Query(False, "select acadtype, geom from darstellung where intid='" & id & "'")
         Assert.Equal(1, rows.Count)
         Assert.Equal({"BODENMARK", "POLYGON ((100 50, 100 52, 99 52, 99 50, 100 50))"}, rows(0).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub FailedConversionIsReportedOnTheCommandLine()
+        Dim db As Database = NewDrawing("Regeln.dwg")
+        Dim clipped As New BlockReference(New Point3d(0, 0, 0), Append(db, "Geschnitten", New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0))))
+        Append(db, ms, clipped)
+        Using tr As Transaction = db.TransactionManager.StartTransaction
+            clipped.CreateExtensionDictionary()
+            CType(tr.GetObject(clipped.ExtensionDictionary, OpenMode.ForWrite), DBDictionary).SetAt("ACAD_FILTER", New DBDictionary)
+            tr.Commit()
+        End Using
+        Dim commandLine As String = Nothing
+        Run(Sub() cMain.SaveElements2DB(Elements(db, "x"), SqlConn, "sa", Pwd, False, "", "Regeln", True), commandLine)
+
+        Assert.Contains("Fehler beim Umwandeln der Elemente", commandLine)
     End Sub
 
     <Fact>

@@ -99,7 +99,7 @@ Namespace EditorInput
 
         Private Shared Function Passes(ent As Entity, tv As TypedValue) As Boolean
             Select Case tv.TypeCode
-                Case DxfCode.LayerName : Return Matches(ent.Layer, tv.Value)
+                Case DxfCode.LayerName : Return Matches(ent.LayerName, tv.Value)
                 Case DxfCode.LayoutName : Return Matches("Model", tv.Value)
                 Case DxfCode.Visibility : Return CInt(tv.Value) = If(ent.Visible, 0, 1)
                 Case DxfCode.ExtendedDataRegAppName

@@ -52,9 +52,17 @@ Namespace DatabaseServices
         Public Property IsErased As Boolean
         Public Property ExtensionDictionary As ObjectId
         Public Property XData As ResultBuffer
+        ''' <summary>How many running transactions hold the object open, -1 until one opens it. As in
+        ''' AutoCAD, an object that its transactions have all closed again can't be read.</summary>
+        Friend OpenCount As Integer = -1
+
+        Friend Sub CheckOpen()
+            If OpenCount = 0 Then Throw New Exception("eNotOpenForRead")
+        End Sub
 
         Public ReadOnly Property ObjectId As ObjectId
             Get
+                CheckOpen()
                 Return If(Db Is Nothing, ObjectId.Null, New ObjectId(Me))
             End Get
         End Property
@@ -75,7 +83,7 @@ Namespace DatabaseServices
         ''' <summary>A copy that belongs to no database.</summary>
         Public Overridable Function Clone() As Object
             Dim copy As DBObject = CType(MemberwiseClone(), DBObject)
-            copy.Db = Nothing : copy.Owner = Nothing : copy.HandleValue = 0 : copy.IsErased = False
+            copy.Db = Nothing : copy.Owner = Nothing : copy.HandleValue = 0 : copy.IsErased = False : copy.OpenCount = -1
             Return copy
         End Function
 
@@ -128,7 +136,7 @@ Namespace DatabaseServices
         Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, identifier As Integer) As ObjectId
             Dim obj As DBObject = Nothing
             If Not ByHandle.TryGetValue(objHandle.Value, obj) Then Throw New Exception("eUnknownHandle " & objHandle.ToString)
-            Return obj.ObjectId
+            Return New ObjectId(obj)
         End Function
     End Class
 
@@ -147,10 +155,12 @@ Namespace DatabaseServices
     End Class
 
     ''' <summary>Disposed without Commit, it removes the objects that were added while it was the top
-    ''' transaction. Changes to existing objects stay.</summary>
+    ''' transaction. Changes to existing objects stay. At its end the objects it opened are closed; a
+    ''' Commit inside another transaction hands them on to that one.</summary>
     Public Class Transaction
         Implements IDisposable
         Friend ReadOnly Added As New List(Of DBObject)
+        Private ReadOnly Opened As New HashSet(Of DBObject)
         Private ReadOnly Manager As TransactionManager
 
         Friend Sub New(manager As TransactionManager)
@@ -159,6 +169,7 @@ Namespace DatabaseServices
 
         Public Function GetObject(id As ObjectId, mode As OpenMode, Optional openErased As Boolean = False) As DBObject
             If id.IsNull OrElse (id.Obj.IsErased AndAlso Not openErased) Then Throw New Exception(If(id.IsNull, "eNullObjectId", "eWasErased"))
+            If Opened.Add(id.Obj) Then id.Obj.OpenCount = Math.Max(id.Obj.OpenCount, 0) + 1
             Return id.Obj
         End Function
 
@@ -171,6 +182,7 @@ Namespace DatabaseServices
             Manager.Open.Remove(Me)
             If Manager.TopTransaction IsNot Nothing Then Manager.TopTransaction.Added.AddRange(Added)
             Added.Clear()
+            CloseOpened(Manager.TopTransaction)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -180,6 +192,14 @@ Namespace DatabaseServices
                 Added(i).Db.Remove(Added(i))
             Next
             Added.Clear()
+            CloseOpened(Nothing)
+        End Sub
+
+        Private Sub CloseOpened(outer As Transaction)
+            For Each obj As DBObject In Opened
+                If outer Is Nothing OrElse Not outer.Opened.Add(obj) Then obj.OpenCount -= 1
+            Next
+            Opened.Clear()
         End Sub
     End Class
 
@@ -209,7 +229,7 @@ Namespace DatabaseServices
             Return Records.ToList.GetEnumerator
         End Function
         Friend Overrides Sub RemoveEntry(obj As DBObject)
-            Records.Remove(obj.ObjectId)
+            Records.Remove(New ObjectId(obj))
         End Sub
     End Class
 
@@ -262,7 +282,7 @@ Namespace DatabaseServices
             Return Entities.ToList.GetEnumerator
         End Function
         Friend Overrides Sub RemoveEntry(obj As DBObject)
-            Entities.Remove(obj.ObjectId)
+            Entities.Remove(New ObjectId(obj))
         End Sub
     End Class
 

@@ -64,7 +64,16 @@ Namespace DatabaseServices
 
     Public MustInherit Class Entity
         Inherits DBObject
-        Public Property Layer As String = "0"
+        Friend LayerName As String = "0"
+        Public Property Layer As String
+            Get
+                CheckOpen()
+                Return LayerName
+            End Get
+            Set(value As String)
+                LayerName = value
+            End Set
+        End Property
         Public Property Color As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
         Public Property LineWeight As LineWeight = LineWeight.ByLayer
         Public Property Linetype As String = "ByLayer"
