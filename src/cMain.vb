@@ -31,7 +31,6 @@ Public Class cMain
 
 
     Public Sub Initialize() Implements IExtensionApplication.Initialize
-        Dim test As String = ""
     End Sub
 
     Public Sub Terminate() Implements IExtensionApplication.Terminate
@@ -484,7 +483,6 @@ Public Class cMain
         ' The ring is closed by repeating the first point when the polyline is Closed. Only the
         ' literal "BODEMARK" selects gtype 2003.
         Dim thisGeom As New TORTERIO_SpatialClasses.Geo.TORTERIOSpatialGeom
-        Dim tst As String = ""
         Dim GeoType As Integer = 2002 'Poly
         If Type = "BODEMARK" Then GeoType = 2003 'Polygon
         thisGeom.SDO_gtype = GeoType
@@ -502,9 +500,7 @@ Public Class cMain
         Next
         If tPoly.Closed Then
             ord.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).X))
-            tst &= tPoly.GetPoint2dAt(0).X & ";"
             ord.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).Y))
-            tst &= tPoly.GetPoint2dAt(0).Y & ";"
         End If
 
         thisGeom.OrdinatesArray = ord.ToArray
@@ -519,8 +515,6 @@ Public Class cMain
         ' Each Polyline outline adds two ordinates per vertex plus two for the closing point.
         ' Outlines that are not polylines are skipped.
         Dim thisGeom As New TORTERIO_SpatialClasses.Geo.TORTERIOSpatialGeom
-
-        Dim teststr As String = ""
 
         Dim sdo_e_info_pos As Integer = 0
         Dim ord As New List(Of Decimal)
@@ -549,19 +543,15 @@ Public Class cMain
                 For v2 As Integer = 0 To tPoly.NumberOfVertices - 1
 
                     ord.Add(dbl2StrOr(tPoly.GetPoint2dAt(v2).X))
-                    teststr &= tPoly.GetPoint2dAt(0).X & ";"
 
                     ord.Add(dbl2StrOr(tPoly.GetPoint2dAt(v2).Y))
-                    teststr &= tPoly.GetPoint2dAt(0).Y & ";"
                     sdo_e_info_pos += 2
                 Next
 
                 'Schließen
                 ord.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).X))
-                teststr &= tPoly.GetPoint2dAt(0).X & ";"
 
                 ord.Add(dbl2StrOr(tPoly.GetPoint2dAt(0).Y))
-                teststr &= tPoly.GetPoint2dAt(0).Y & ";"
                 sdo_e_info_pos += 2
 
             End If
@@ -728,11 +718,11 @@ Public Class cMain
                                                 ' third XData value is 2. Such entities need at
                                                 ' least three XData values, and when several match,
                                                 ' the last one wins.
-                                                If TypeOf (bfed) Is Polyline2d AndAlso CDbl((CType(bfed, Polyline2d).XData.AsArray()(2).Value).ToString()) = 2 AndAlso bfed.Visible = False Then
+                                                If TypeOf (bfed) Is Polyline2d AndAlso CDbl((bfed.XData.AsArray()(2).Value).ToString()) = 2 AndAlso bfed.Visible = False Then
                                                     bcrvex = New TORTERIOAcadElementExp(tAcadEnt, TORTERIOAcadElementExp.GetPntsFromEnt(ta, bfed, True, True), Nothing, ishe.IntID, tAcadEnt.Layer, tAtts, Nothing)
                                                     bcrvex.TYPE = "BODENMARK"
                                                 ElseIf TypeOf (bfed) Is BlockReference Then
-                                                    If CType(bfed, BlockReference).Name.ToLower.ToLower.Contains("direction") Then
+                                                    If CType(bfed, BlockReference).Name.ToLower.Contains("direction") Then
                                                         brotation = CType(bfed, BlockReference).Rotation
                                                     End If
                                                 End If
@@ -779,14 +769,13 @@ Public Class cMain
                                                 Dim spfilter As Filters.SpatialFilter = ta.GetObject(spfilterDictSp.GetAt("SPATIAL"), OpenMode.ForRead)
 
                                                 Dim trnewPnts As New Point3dCollection
-                                                Dim tMat As New Autodesk.AutoCAD.Geometry.Matrix3d
                                                 ' The clip points are block-relative. They are moved
                                                 ' by the block position and rotated about it, while
                                                 ' block scale is not applied. For example, position
                                                 ' (100,50), rotation 90° and point (2,0) give
                                                 ' (102,50) after the move and (100,52) after the
                                                 ' rotation.
-                                                tMat = Matrix3d.Rotation(spblkRef.Rotation, Vector3d.ZAxis, spblkRef.Position)
+                                                Dim tMat As Matrix3d = Matrix3d.Rotation(spblkRef.Rotation, Vector3d.ZAxis, spblkRef.Position)
                                                 For Each pnt As Point2d In spfilter.Definition.GetPoints
                                                     Dim trpnt As Point3d = New Point3d(spblkRef.Position.X + pnt.X, spblkRef.Position.Y + pnt.Y, 0)
                                                     trnewPnts.Add(trpnt.TransformBy(tMat))
@@ -804,7 +793,7 @@ Public Class cMain
                                             End If
                                         Else
                                             If TypeOf (blkent) Is BlockReference Then
-                                                If CType(blkent, BlockReference).Name.ToLower.ToLower.Contains("direction") Then
+                                                If CType(blkent, BlockReference).Name.ToLower.Contains("direction") Then
                                                     Brotation = CType(blkent, BlockReference).Rotation
                                                 End If
                                             End If
@@ -831,9 +820,6 @@ Public Class cMain
                                         For Each torterioExp As TORTERIOAcadElementExp In BlkEnts
                                             If TypeOf (torterioExp.AcadObject) Is AttributeDefinition Then
                                             ElseIf TypeOf (torterioExp.AcadObject) Is DBText AndAlso CType(torterioExp.AcadObject, DBText).TextString = String.Empty Then
-
-                                                Dim tdx As TORTERIOAcadElementExp = torterioExp
-
                                             Else
                                                 ret.Add(torterioExp)
                                             End If
@@ -896,7 +882,7 @@ Public Class cMain
 
                             Dim tpnts As Point3dCollection = TORTERIOAcadElementExp.GetPntsFromEnt(ta, tAcadEnt, False, False)
                             If tpnts IsNot Nothing AndAlso tpnts.Count > 0 Then
-                                Dim ishex As TORTERIOAcadElementExp = New TORTERIOAcadElementExp(tAcadEnt, tpnts, Nothing, ishe.IntID, tAcadEnt.Layer, tAtts, Nothing)
+                                Dim ishex As New TORTERIOAcadElementExp(tAcadEnt, tpnts, Nothing, ishe.IntID, tAcadEnt.Layer, tAtts, Nothing)
                                 ishex.acadType = "POLYWIDTH"
                                 ret.Add(ishex)
                             End If
@@ -973,9 +959,7 @@ Public Class cMain
         If ents IsNot Nothing AndAlso ents.Count > 0 Then
             ret.Add(ents(0))
             ents.RemoveAt(0)
-            Dim cnt As Integer = 0
             For Each dex As TORTERIOAcadElementExp In ents
-                cnt += 1
                 If TypeOf (dex.AcadObject) Is Hatch Then
                     Dim ind As Integer = 0
                     While ind <= ret.Count - 1 AndAlso TypeOf (ret(ind).AcadObject) Is Hatch AndAlso ret(ind).Area > dex.Area
@@ -1040,11 +1024,11 @@ Public Class cMain
                                     Dim bcrvex As TORTERIOAcadElementExp = Nothing
                                     Dim brotation As Double
                                     For Each bfed As Entity In bfeds
-                                        If TypeOf (bfed) Is Polyline2d AndAlso CDbl((CType(bfed, Polyline2d).XData.AsArray()(2).Value).ToString()) = 2 AndAlso bfed.Visible = False Then
+                                        If TypeOf (bfed) Is Polyline2d AndAlso CDbl((bfed.XData.AsArray()(2).Value).ToString()) = 2 AndAlso bfed.Visible = False Then
                                             bcrvex = New TORTERIOAcadElementExp(ent, TORTERIOAcadElementExp.GetPntsFromEnt(ta, bfed, True, True), Nothing, IntID, layer, saveatts, blk)
                                             bcrvex.TYPE = "BODENMARK"
                                         ElseIf TypeOf (bfed) Is BlockReference Then
-                                            If CType(bfed, BlockReference).Name.ToLower.ToLower.Contains("direction") Then
+                                            If CType(bfed, BlockReference).Name.ToLower.Contains("direction") Then
                                                 brotation = CType(bfed, BlockReference).Rotation
                                             End If
                                         End If
@@ -1072,8 +1056,6 @@ Public Class cMain
                     If Hatches2Explode <> String.Empty AndAlso Hatches2Explode.ToUpper.Contains(CType(ent, Hatch).PatternName.ToUpper) Then
                         Dim ents As New DBObjectCollection
                         CType(ent, Hatch).Explode(ents)
-                        'Unbedingt Explodieren
-                        ents = ents
                     Else
                         Dim colents As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, CType(ent, Hatch), IntID, layer, saveatts)
                         ' Only the first boundary counts toward the largest area in the block.
@@ -1189,7 +1171,6 @@ Public Class cMain
                 If preouttexp.childs IsNot Nothing AndAlso preouttexp.childs.Count > 0 Then
                     hatoutcoutpnt = New List(Of Point3dCollection)
                     For i As Integer = 0 To preouttexp.childs.Count - 1
-                        Dim ccr As Curve = preouttexp.childs(i)
                         hatoutcoutpnt.Add(TORTERIOAcadElementExp.GetPntsFromEnt(ta, preouttexp.childs(i), False, True))
                     Next
                 End If
@@ -1204,8 +1185,6 @@ Public Class cMain
 
     Public Shared Function SaveElements2DB(elements As List(Of TORTERIODarstElement), Connstring As String, UserName As String, Password As String, DoSetEndDate As Boolean, SetKommentar As String, Optional dwgname As String = "", Optional Silent As Boolean = False, Optional saveDate As String = "") As Boolean
         Dim Startzeit As DateTime = Now
-        Dim ta As Transaction = Nothing
-        Dim acaddoc As Document = Nothing
         Try
             If elements IsNot Nothing AndAlso elements.Count > 0 Then
                 If saveDate = String.Empty Then saveDate = Now.ToString("yyyyMMddHHmmss")
@@ -1260,7 +1239,6 @@ Public Class cMain
 
         Catch ex As Exception
             If doDEBUG Then MsgBox(ex.ToString)
-            If ta IsNot Nothing Then ta.Dispose()
             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler beim Speichern der VKZ Objekte.", "SaveElements2Oracle", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Excep, False, Nothing)
 
         End Try
@@ -1497,8 +1475,8 @@ Public Class cMain
                         ' 2500.
                         ltextheight = txt.Height * 1000
                         lAlign = 0 'Bei Text setzen wir die Drehung, nicht die Text-Alignement
-                        langle = dbl2StrOr(CType(th, DBText).Rotation)
-                        htextwidth = dbl2StrOr(CType(th, DBText).WidthFactor)
+                        langle = dbl2StrOr(txt.Rotation)
+                        htextwidth = dbl2StrOr(txt.WidthFactor)
                     ElseIf TypeOf (th) Is Hatch Then
                         Dim hat As Hatch = th
                         htype = hat.PatternName
@@ -1611,8 +1589,7 @@ Public Class cMain
     ''' "7".
     ''' </summary>
     Private Shared Function dbl2StrOr(val As Double) As String
-        Dim ret As String = val.ToString("0.####").Replace(".", decimalSign)
-        Return ret
+        Return val.ToString("0.####").Replace(".", decimalSign)
     End Function
 
 
@@ -1671,21 +1648,17 @@ Public Class cMain
             thisGeom.SDO_gtype = 2003
             thisGeom.ElemArray = {1, 1003, 1}
 
-            Dim e3d As New Autodesk.AutoCAD.DatabaseServices.Extents3d
-
-            e3d = tent.GeometricExtents
+            Dim e3d As Extents3d = tent.GeometricExtents
 
             Dim Bdiagonal As Double = mmath.GetDist2d(e3d.MinPoint, e3d.MaxPoint)
             Dim i As Integer
 
-            Dim tcol As Point3dCollection = tTORTERIOGeom.pnts
             Dim pnts As New List(Of SpatialPoint)
             For i = 0 To tTORTERIOGeom.pnts.Count - 1
                 ordlist.Add(dbl2StrOr(tTORTERIOGeom.pnts(i).X))
                 ordlist.Add(dbl2StrOr(tTORTERIOGeom.pnts(i).Y))
                 pnts.Add(New SpatialPoint(tTORTERIOGeom.pnts(i).X, tTORTERIOGeom.pnts(i).Y))
             Next
-            Dim o3 As Long = 2 * tcol.Count + 1
 
             thisGeom.pnts = pnts
         ElseIf TypeOf (tent) Is Autodesk.AutoCAD.DatabaseServices.Polyline AndAlso isFFGeom Then
@@ -1694,13 +1667,10 @@ Public Class cMain
             Return circletoOraObj(ta, CType(tent, Circle))
 
         ElseIf TypeOf (tent) Is Autodesk.AutoCAD.DatabaseServices.Hatch Then
-            Dim thatch = CType(tent, Hatch)
-            Dim newPLstr As String = "_pline "
             If isFFGeom = True Then
                 Return HatchtoOraObj(ta, CType(tent, Hatch))
             Else
-                Dim e3d As New Autodesk.AutoCAD.DatabaseServices.Extents3d
-                e3d = tent.GeometricExtents
+                Dim e3d As Extents3d = tent.GeometricExtents
 
                 Dim Bdiagonal As Double = mmath.GetDist2d(e3d.MinPoint, e3d.MaxPoint)
                 thisGeom.SDO_gtype = 2003
@@ -1716,7 +1686,6 @@ Public Class cMain
                     pntCnt += 1
                     ordlist.Add(dbl2StrOr(tTORTERIOGeom.pnts(i).X))
                     pntpos.Add(New SpatialPoint(tTORTERIOGeom.pnts(i).X, tTORTERIOGeom.pnts(i).Y))
-                    newPLstr = newPLstr & tTORTERIOGeom.pnts(i).X.ToString().Replace(",", ".") & "," & tTORTERIOGeom.pnts(i).Y.ToString().Replace(",", ".") & " "
 
                     ordlist.Add(dbl2StrOr(tTORTERIOGeom.pnts(i).Y))
                 Next
@@ -1776,7 +1745,6 @@ Public Class cMain
                 thisGeom.ChildPnts = listChilds
             End If
         ElseIf TypeOf (tent) Is Solid Then
-            Dim solidEnt As Solid = CType(tent, Solid)
             Dim pntpos As New List(Of SpatialPoint)
 
             thisGeom.SDO_gtype = 2003
@@ -1802,8 +1770,7 @@ Public Class cMain
                 thisGeom.ElemArray = {1, 2, 1}
             End If
 
-            Dim e3d As New Autodesk.AutoCAD.DatabaseServices.Extents3d
-            e3d = tent.GeometricExtents
+            Dim e3d As Extents3d = tent.GeometricExtents
 
             Dim Bdiagonal As Double = mmath.GetDist2d(e3d.MinPoint, e3d.MaxPoint)
 
@@ -1814,8 +1781,6 @@ Public Class cMain
                 pntpos.Add(New SpatialPoint(tTORTERIOGeom.pnts(i).X, tTORTERIOGeom.pnts(i).Y))
                 ordlist.Add(dbl2StrOr(tcol.Item(i).Y))
             Next
-            Dim o3 As Long
-            o3 = 2 * tcol.Count + 1
 
             thisGeom.pnts = pntpos
 

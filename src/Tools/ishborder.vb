@@ -1,6 +1,3 @@
-Imports Autodesk.AutoCAD.Interop.Common
-Imports Autodesk.AutoCAD.Interop
-
 Imports Autodesk.AutoCAD.DatabaseServices
 Namespace Tools
     Public Class ishborder
