@@ -18,7 +18,7 @@ Public Class cMain
 
     ''' <summary>
     ''' Shared connection reused by every batch and by calls with the same connection string. It is
-    ''' created lazily in SaveElements2DB or SaveElements2Oracle2.
+    ''' created lazily in SaveElements2DB or SaveChunk2DB.
     ''' </summary>
     Private Shared SpatialDB As TORTERIO_SpatialClasses.TORTERIOSpatialDB
     Public Shared doDEBUG As Boolean = False
@@ -259,7 +259,7 @@ Public Class cMain
             If entlist.Count > 0 Then SaveElements2DB(entlist, "Data Source=" & DBType & ";User Id=%USER%;Password=%PWD%", DB_Name, DB_Pwd, Del, String.Empty, fname, False, "")
             prgFrm.Close()
             tr.Dispose()
-            ' The totals are accumulated by SaveElements2Oracle2 and OOCSaveGeomList.
+            ' The totals are accumulated by SaveChunk2DB and SaveGeomList.
             MsgBox("Elemente: " & TOT_ElementCnt & vbCrLf & "Darstellungselemente: " & TOT_GraphelCnt & "Punkte: " & TOT_PntCnt)
 
         Catch ex As Exception
@@ -464,16 +464,16 @@ Public Class cMain
         Dim thisGeom As New TORTERIO_SpatialClasses.Geo.TORTERIOSpatialGeom
         thisGeom.SDO_gtype = 2003
         thisGeom.ElemArray = {1, 1003, 4}
-        Dim p3d As New Point2d(tcircle.Center.X - tcircle.Radius, tcircle.Center.Y)
-        Dim P5d As New Point2d(tcircle.Center.X, tcircle.Center.Y - tcircle.Radius)
-        Dim P7d As New Point2d(tcircle.Center.X, tcircle.Center.Y + tcircle.Radius)
+        Dim pLeft As New Point2d(tcircle.Center.X - tcircle.Radius, tcircle.Center.Y)
+        Dim pBottom As New Point2d(tcircle.Center.X, tcircle.Center.Y - tcircle.Radius)
+        Dim pTop As New Point2d(tcircle.Center.X, tcircle.Center.Y + tcircle.Radius)
         Dim ordlist As New List(Of Decimal)
-        ordlist.Add(p3d.X)
-        ordlist.Add(p3d.Y)
-        ordlist.Add(P5d.X)
-        ordlist.Add(P5d.Y)
-        ordlist.Add(P7d.X)
-        ordlist.Add(P7d.Y)
+        ordlist.Add(pLeft.X)
+        ordlist.Add(pLeft.Y)
+        ordlist.Add(pBottom.X)
+        ordlist.Add(pBottom.Y)
+        ordlist.Add(pTop.X)
+        ordlist.Add(pTop.Y)
         thisGeom.OrdinatesArray = ordlist.ToArray
         Return thisGeom
     End Function
@@ -831,7 +831,7 @@ Public Class cMain
                             End If
                         ElseIf TypeOf (tAcadEnt) Is Hatch Then
                             ' Hatches2Explode is tested as a substring: "ANSI31;SOLID" matches the
-                            ' pattern SOLID. SaveElements2Oracle2 passes an empty string, so from
+                            ' pattern SOLID. SaveChunk2DB passes an empty string, so from
                             ' there hatches always take the boundary branch.
                             If Hatches2Explode <> String.Empty AndAlso Hatches2Explode.ToUpper.Contains(CType(tAcadEnt, Hatch).PatternName.ToUpper) Then
                                 Dim ents As New DBObjectCollection
@@ -864,16 +864,16 @@ Public Class cMain
 
                                 bt.AppendEntity(breadhat)
                                 ta.AddNewlyCreatedDBObject(breadhat, True)
-                                Dim bouns2 As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, breadhat, ishe.IntID, tAcadEnt.Layer, tAtts)
-                                If doDEBUG Then MsgBox("POLYWIDTH :" & bouns2.Count)
-                                For Each ktx As TORTERIOAcadElementExp In bouns2
-                                    If doDEBUG Then MsgBox("Punkte: " & ktx.pnts.Count)
+                                Dim bandBounds As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, breadhat, ishe.IntID, tAcadEnt.Layer, tAtts)
+                                If doDEBUG Then MsgBox("POLYWIDTH :" & bandBounds.Count)
+                                For Each bandBound As TORTERIOAcadElementExp In bandBounds
+                                    If doDEBUG Then MsgBox("Punkte: " & bandBound.pnts.Count)
                                     ' The helper hatch is created without a colour of its own, so
                                     ' the source colour is copied to each piece.
-                                    ktx.AcadObject.Color = tAcadEnt.Color
-                                    If ktx.pnts.Count > 2 Then
-                                        ktx.acadType = "POLYWIDTH_EXP"
-                                        ret.Add(ktx)
+                                    bandBound.AcadObject.Color = tAcadEnt.Color
+                                    If bandBound.pnts.Count > 2 Then
+                                        bandBound.acadType = "POLYWIDTH_EXP"
+                                        ret.Add(bandBound)
                                     End If
 
                                 Next
@@ -900,14 +900,14 @@ Public Class cMain
                                     Dim bt As BlockTableRecord = getModelSpace(ta, doc.Database, OpenMode.ForWrite)
                                     bt.AppendEntity(breadhat)
                                     ta.AddNewlyCreatedDBObject(breadhat, True)
-                                    Dim bouns2 As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, breadhat, ishe.IntID, tAcadEnt.Layer, tAtts)
-                                    If doDEBUG Then MsgBox("POLYWIDTH :" & bouns2.Count)
-                                    For Each ktx As TORTERIOAcadElementExp In bouns2
-                                        If doDEBUG Then MsgBox("Punkte: " & ktx.pnts.Count)
-                                        ktx.AcadObject.Color = tAcadEnt.Color
-                                        If ktx.pnts.Count > 3 Then
-                                            ktx.acadType = "POLYWIDTH_EXP"
-                                            ret.Add(ktx)
+                                    Dim bandBounds As List(Of TORTERIOAcadElementExp) = GetBoundsFromHatch(ta, doc, breadhat, ishe.IntID, tAcadEnt.Layer, tAtts)
+                                    If doDEBUG Then MsgBox("POLYWIDTH :" & bandBounds.Count)
+                                    For Each bandBound As TORTERIOAcadElementExp In bandBounds
+                                        If doDEBUG Then MsgBox("Punkte: " & bandBound.pnts.Count)
+                                        bandBound.AcadObject.Color = tAcadEnt.Color
+                                        If bandBound.pnts.Count > 3 Then
+                                            bandBound.acadType = "POLYWIDTH_EXP"
+                                            ret.Add(bandBound)
                                         End If
 
                                     Next
@@ -1165,16 +1165,16 @@ Public Class cMain
             Dim hatchOutLines As DBObjectCollection = cHatchOutline.getHatchBordersSegmented(ta, thatch, hatchdiagonal * 0.01)
             Dim sortHatchOutlines As List(Of ishborder) = cHatchOutline.SortOutlines(hatchOutLines)
 
-            Dim hatoutcoutpnt As List(Of Point3dCollection) = Nothing
-            For Each preouttexp As ishborder In sortHatchOutlines
-                hatoutcoutpnt = Nothing
-                If preouttexp.childs IsNot Nothing AndAlso preouttexp.childs.Count > 0 Then
-                    hatoutcoutpnt = New List(Of Point3dCollection)
-                    For i As Integer = 0 To preouttexp.childs.Count - 1
-                        hatoutcoutpnt.Add(TORTERIOAcadElementExp.GetPntsFromEnt(ta, preouttexp.childs(i), False, True))
+            Dim holePnts As List(Of Point3dCollection) = Nothing
+            For Each border As ishborder In sortHatchOutlines
+                holePnts = Nothing
+                If border.childs IsNot Nothing AndAlso border.childs.Count > 0 Then
+                    holePnts = New List(Of Point3dCollection)
+                    For i As Integer = 0 To border.childs.Count - 1
+                        holePnts.Add(TORTERIOAcadElementExp.GetPntsFromEnt(ta, border.childs(i), False, True))
                     Next
                 End If
-                thexp = New TORTERIOAcadElementExp(thatch, TORTERIOAcadElementExp.GetPntsFromEnt(ta, preouttexp.acadElement, False, True), hatoutcoutpnt, IntID, layer, saveatts, Nothing)
+                thexp = New TORTERIOAcadElementExp(thatch, TORTERIOAcadElementExp.GetPntsFromEnt(ta, border.acadElement, False, True), holePnts, IntID, layer, saveatts, Nothing)
                 coll.Add(thexp)
             Next
             Return coll
@@ -1210,7 +1210,7 @@ Public Class cMain
                 End If
 
                 Dim tElems As New List(Of TORTERIODarstElement)
-                ' Splits the elements into chunks for SaveElements2Oracle2. A flush happens at i =
+                ' Splits the elements into chunks for SaveChunk2DB. A flush happens at i =
                 ' 1000, 2000, and so on, so the first chunk holds 1001 elements and later ones
                 ' 1000. For example, 2500 elements give chunks of 1001, 1000 and 499.
                 For i As Integer = 0 To elements.Count - 1
@@ -1218,11 +1218,11 @@ Public Class cMain
                     tElems.Add(elements(i))
                     If (i > 0) AndAlso i Mod 1000 = 0 Then
                         Debug.Print(i)
-                        SaveElements2Oracle2(tElems, Connstring, UserName, Password, saveDate, SetKommentar, True, dwgname)
+                        SaveChunk2DB(tElems, Connstring, UserName, Password, saveDate, SetKommentar, True, dwgname)
                         tElems = New List(Of TORTERIODarstElement)
                     End If
                 Next
-                If tElems.Count > 0 Then SaveElements2Oracle2(tElems, Connstring, UserName, Password, saveDate, SetKommentar, True, dwgname)
+                If tElems.Count > 0 Then SaveChunk2DB(tElems, Connstring, UserName, Password, saveDate, SetKommentar, True, dwgname)
 
                 ' Only Oracle gets an explicit Commit, and it is sent after all chunks have been
                 ' written.
@@ -1246,7 +1246,7 @@ Public Class cMain
 
     End Function
 
-    Private Shared Function SaveElements2Oracle2(elements As List(Of TORTERIODarstElement), OleDBConnstring As String, UserName As String, Password As String, saveDate As String, setKommentar As String, PolyWidth2Hatch As Boolean, dwgname As String) As Boolean
+    Private Shared Function SaveChunk2DB(elements As List(Of TORTERIODarstElement), Connstring As String, UserName As String, Password As String, saveDate As String, setKommentar As String, PolyWidth2Hatch As Boolean, dwgname As String) As Boolean
         Dim ta As Transaction = Nothing
         Dim acaddoc As Document = Nothing
         Try
@@ -1267,14 +1267,14 @@ Public Class cMain
                 lyrTableEntryRec.IsLocked = False
             Next
 
-            Dim Server As String = OleDBConnstring.Split(";")(0)
+            Dim Server As String = Connstring.Split(";")(0)
             Server = Server.Substring(Server.IndexOf("=") + 1)
 
             If SpatialDB Is Nothing Then
-                If TORTERIOSpatialDB.DBTypeFromConnstr(OleDBConnstring) = TORTERIO_SpatialClasses.TORTERIOSpatialDB.eDBType.Oracle Then
-                    SpatialDB = New TORTERIO_SpatialClasses.TORTERIOOraDB(OleDBConnstring, UserName, Password)
+                If TORTERIOSpatialDB.DBTypeFromConnstr(Connstring) = TORTERIO_SpatialClasses.TORTERIOSpatialDB.eDBType.Oracle Then
+                    SpatialDB = New TORTERIO_SpatialClasses.TORTERIOOraDB(Connstring, UserName, Password)
                 Else
-                    SpatialDB = New TORTERIO_SpatialClasses.ISHSQLDB(OleDBConnstring, UserName, Password)
+                    SpatialDB = New TORTERIO_SpatialClasses.ISHSQLDB(Connstring, UserName, Password)
                 End If
             End If
 
@@ -1283,7 +1283,7 @@ Public Class cMain
                 ' that choice applies to the whole chunk.
                 Dim tAtts2Save() As String = GetAtts2Save(SpatialDB, elements(0).Atts)
                 Dim ents As List(Of TORTERIOAcadElementExp) = getDarstEntsFromList(ta, acaddoc, elements, tAtts2Save, True, "")
-                If ents IsNot Nothing AndAlso ents.Count > 0 Then OOCSaveGeomList(ta, ents, DateValid, saveDate, tAtts2Save, setKommentar, dwgname)
+                If ents IsNot Nothing AndAlso ents.Count > 0 Then SaveGeomList(ta, ents, DateValid, saveDate, tAtts2Save, setKommentar, dwgname)
 
             Else
                 If doDEBUG Then MsgBox("Keine Verbindung zu Oracle" & Server & "/" & UserName & "/" & Password)
@@ -1380,7 +1380,7 @@ Public Class cMain
     End Function
 
     'Speichert die Geoms nach Oracle
-    Private Shared Function OOCSaveGeomList(ta As Transaction, geoms As List(Of TORTERIOAcadElementExp), DateEnd As String, DateFrom As String, atts2Save() As String, SetKommentar As String, DWGNAME As String) As Boolean
+    Private Shared Function SaveGeomList(ta As Transaction, geoms As List(Of TORTERIOAcadElementExp), DateEnd As String, DateFrom As String, atts2Save() As String, SetKommentar As String, DWGNAME As String) As Boolean
 
 
         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("StartSaving Geoms", "SAVEGeoms", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.info, False, Nothing)
@@ -1445,18 +1445,17 @@ Public Class cMain
                     Dim hscale As Double = 1
                     Dim ldraworder As Integer = 0
                     Dim lLinetype As String
-                    Dim lBlkDrehung As String = ""
-                    Dim kommentar As String = ""
+                    Dim lAcadType As String = ""
                     ' The ACADTYPE column gets TYPE when it is set (for example "BODENMARK").
                     ' Otherwise it gets acadType with the namespace stripped, so
                     ' "Autodesk.AutoCAD.DatabaseServices.Polyline" is stored as "Polyline".
                     If Not geoms(i).TYPE = String.Empty Then
-                        kommentar = geoms(i).TYPE
+                        lAcadType = geoms(i).TYPE
                     Else
-                        kommentar = geoms(i).acadType.ToString.Replace("Autodesk.AutoCAD.DatabaseServices.", "")
+                        lAcadType = geoms(i).acadType.ToString.Replace("Autodesk.AutoCAD.DatabaseServices.", "")
 
                     End If
-                    Dim tcoll As Autodesk.AutoCAD.Colors.Color = GetDispColorFromEnt(ta, geoms(i))
+                    Dim tcolor As Autodesk.AutoCAD.Colors.Color = GetDispColorFromEnt(ta, geoms(i))
                     Dim tline As Autodesk.AutoCAD.DatabaseServices.LineWeight = GetDispLinewidthFromEnt(ta, th)
 
                     If TypeOf (th) Is Polyline AndAlso CType(th, Polyline).HasWidth = True Then
@@ -1464,7 +1463,7 @@ Public Class cMain
                     End If
 
                     lLinewidth = dbl2StrOr(Val(tline))
-                    If geoms(i).ParentBlock IsNot Nothing Then lBlkDrehung = CType(geoms(i).ParentBlock.AcadObject, BlockReference).Name
+                    If geoms(i).ParentBlock IsNot Nothing Then lblkname = CType(geoms(i).ParentBlock.AcadObject, BlockReference).Name
                     lLinetype = GetDispLinetypeFromEnt(ta, th)
                     If TypeOf (th) Is DBText Then
 
@@ -1499,14 +1498,14 @@ Public Class cMain
                     If tgeom IsNot Nothing Then
 
                         params.Add(New TORTERIOParameter("PARAM_GEOM", tgeom))
-                        params.Add(New TORTERIOParameter("PARAM_ACADTYPE", kommentar))
+                        params.Add(New TORTERIOParameter("PARAM_ACADTYPE", lAcadType))
 
                         ' Each channel value of 255 is stored as 254. For example (255, 0, 128)
                         ' becomes (254, 0, 128), and the white fallback from GetDispColorFromEnt
                         ' becomes (254, 254, 254).
-                        params.Add(New TORTERIOParameter("PARAM_COLOR_R", If(Not tcoll.ColorValue.R = 255, tcoll.ColorValue.R, 254)))
-                        params.Add(New TORTERIOParameter("PARAM_COLOR_G", If(Not tcoll.ColorValue.G = 255, tcoll.ColorValue.G, 254)))
-                        params.Add(New TORTERIOParameter("PARAM_COLOR_B", If(Not tcoll.ColorValue.B = 255, tcoll.ColorValue.B, 254)))
+                        params.Add(New TORTERIOParameter("PARAM_COLOR_R", If(Not tcolor.ColorValue.R = 255, tcolor.ColorValue.R, 254)))
+                        params.Add(New TORTERIOParameter("PARAM_COLOR_G", If(Not tcolor.ColorValue.G = 255, tcolor.ColorValue.G, 254)))
+                        params.Add(New TORTERIOParameter("PARAM_COLOR_B", If(Not tcolor.ColorValue.B = 255, tcolor.ColorValue.B, 254)))
 
                         params.Add(New TORTERIOParameter("PARAM_DATEEND", DateEnd))
                         params.Add(New TORTERIOParameter("PARAM_DATEFROM", DateFrom))
@@ -1528,7 +1527,7 @@ Public Class cMain
                         params.Add(New TORTERIOParameter("PARAM_DRAWORDER", ldraworder))
                         params.Add(New TORTERIOParameter("PARAM_LAYERNAME", geoms(i).layer))
                         params.Add(New TORTERIOParameter("PARAM_KOMMENTAR", SetKommentar))
-                        params.Add(New TORTERIOParameter("PARAM_BLOCKNAME", lBlkDrehung))
+                        params.Add(New TORTERIOParameter("PARAM_BLOCKNAME", lblkname))
                         params.Add(New TORTERIOParameter("PARAM_DWGNAME", DWGNAME))
 
                         If atts2Save IsNot Nothing AndAlso atts2Save.Length > 0 Then
