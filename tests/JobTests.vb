@@ -11,14 +11,14 @@ Public Class JobTests
     Private Shared ReadOnly ms As String = BlockTableRecord.ModelSpace
 
     <Fact>
-    Public Sub Job1_DWG2SQLTest_ReplacesThisDrawingsRows()
-        Dim db As Database = NewDrawing("Job1.dwg")
+    Public Sub DWG2SQLTest_ReplacesThisDrawingsRows()
+        Dim db As Database = NewDrawing("Strassen.dwg")
         AddLayer(db, "Strassen", 1)
         Append(db, ms, New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)) With {.Layer = "Strassen"}, New DBPoint(New Point3d(5, 5, 0)))
         Run(Sub() RunCommand("TORTERIO_DWG2SQLTest"))
         Dim shown As List(Of String) = Run(Sub() RunCommand("TORTERIO_DWG2SQLTest"))
 
-        Dim rows As List(Of DataRow) = Query(False, "select acadtype, color_r, color_g, color_b, geom from darstellung where dwgname='Job1' and dateend='99991231235959' order by acadtype")
+        Dim rows As List(Of DataRow) = Query(False, "select acadtype, color_r, color_g, color_b, geom from darstellung where dwgname='Strassen' and dateend='99991231235959' order by acadtype")
         Assert.Equal(2, rows.Count)
         Assert.Equal({"DBPoint", "Line"}, rows.Select(Function(r) r("acadtype")))
         Assert.Equal({254D, 0D, 0D}, {rows(1)("color_r"), rows(1)("color_g"), rows(1)("color_b")})
@@ -28,22 +28,22 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job2_saveDWG2SQL_FiltersLayersByPatterns()
-        Dim db As Database = NewDrawing("Job2.dwg")
+    Public Sub saveDWG2SQL_FiltersLayersByPatterns()
+        Dim db As Database = NewDrawing("Layerfilter.dwg")
         For Each lyr As String In {"Road_Axis", "Road_Edge", "River", "Rail"}
             AddLayer(db, lyr, 7)
             Append(db, ms, New Line(New Point3d(0, 0, 0), New Point3d(1, 1, 0)) With {.Layer = lyr})
         Next
         Run(Sub() cMain.saveDWG2SQL(SqlConn, "sa", Pwd, "road*;RIVER", "*axis"))
 
-        Dim rows As List(Of DataRow) = Query(False, "select layername from darstellung where dwgname='Job2' and dateend='99991231235959' order by layername")
+        Dim rows As List(Of DataRow) = Query(False, "select layername from darstellung where dwgname='Layerfilter' and dateend='99991231235959' order by layername")
         Assert.Equal({"River", "Road_Edge"}, rows.Select(Function(r) r("layername")))
     End Sub
 
     <Fact>
-    Public Sub Job3_do_EmptiesTableAndSavesToOracle_AfterASaveToSQLServer()
+    Public Sub do_EmptiesTableAndSavesToOracle_AfterASaveToSQLServer()
         Query(True, "insert into darstellung (acadtype) values ('alt')")
-        Dim db As Database = NewDrawing("Job3.dwg")
+        Dim db As Database = NewDrawing("Schnell.dwg")
         Append(db, ms, New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), New Circle(New Point3d(0, 0, 0), Vector3d.ZAxis, 1))
         Dim shown As List(Of String) = Run(Sub()
                                                RunCommand("TORTERIO_DWG2SQLTest")
@@ -53,14 +53,14 @@ Public Class JobTests
         Dim rows As List(Of DataRow) = Query(True, "select acadtype, geom, dwgname from darstellung order by acadtype")
         Assert.Equal({"Circle", "Line"}, rows.Select(Function(r) r("acadtype")))
         Assert.Equal("SDO_GEOMETRY(2002, NULL, NULL, SDO_ELEM_INFO_ARRAY(1, 2, 1), SDO_ORDINATE_ARRAY(0, 0, 10, 0))", rows(1)("geom"))
-        Assert.Equal("Job3", rows(1)("dwgname"))
+        Assert.Equal("Schnell", rows(1)("dwgname"))
         Assert.Matches("^Elemente: 2\r\nDarstellungselemente: 2Punkte: \d+$", shown.Last)
     End Sub
 
     <Fact>
-    Public Sub Job4_SaveElements2DB_ReplacesRowsOfTheIntIDsWithAttributesAndComment()
+    Public Sub SaveElements2DB_ReplacesRowsOfTheIntIDsWithAttributesAndComment()
         Query(False, "alter table darstellung add column if not exists ATT_Strasse varchar")
-        Dim db As Database = NewDrawing("Job4.dwg")
+        Dim db As Database = NewDrawing("Attribute.dwg")
         Append(db, ms, New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)))
         Dim id As String = Guid.NewGuid.ToString
         Run(Sub() cMain.SaveElements2DB(Elements(db, id, New NameValueCollection From {{"Strasse", "Hauptweg"}, {"Ohne", "x"}}), SqlConn, "sa", Pwd, False, "erster"))
@@ -74,8 +74,8 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job5_DisplayPropertiesResolveByLayerAndByBlock()
-        Dim db As Database = NewDrawing("Job5.dwg")
+    Public Sub DisplayPropertiesResolveByLayerAndByBlock()
+        Dim db As Database = NewDrawing("Anzeige.dwg")
         Dim lyr As LayerTableRecord = AddLayer(db, "Rot", 1)
         lyr.LineWeight = LineWeight.LineWeight050
         Using tr As Transaction = db.TransactionManager.StartTransaction
@@ -109,13 +109,13 @@ Public Class JobTests
     End Class
 
     <Fact>
-    Public Sub Job6_orAR2txt_JoinsOneBasedValues()
+    Public Sub orAR2txt_JoinsOneBasedValues()
         Assert.Equal("3;4;", cMain.orAR2txt(New OneBasedArray))
     End Sub
 
     <Fact>
-    Public Sub Job7_testConndata_ChecksTheCredentials()
-        NewDrawing("Job7.dwg")
+    Public Sub testConndata_ChecksTheCredentials()
+        NewDrawing("Verbindung.dwg")
         Assert.True(cMain.testConndata("ORAC", "FLTEST", Pwd))
         Assert.False(cMain.testConndata("ORAC", "FLTEST", "falsch"))
     End Sub
